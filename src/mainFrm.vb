@@ -7,7 +7,7 @@ Imports System.Text
 Imports System.Drawing.Text
 
 <System.Runtime.InteropServices.ComVisibleAttribute(True)> _
-<Security.Permissions.PermissionSet(Security.Permissions.SecurityAction.Demand, Name:="FullTrust")>
+<System.Security.Permissions.PermissionSet(System.Security.Permissions.SecurityAction.Demand, Name:="FullTrust")>
 Public Class mainFrm
     Public IP As String
     Public Msg_read As String = ""
