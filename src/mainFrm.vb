@@ -542,16 +542,14 @@ Public Class mainFrm
         anAct = objJSS.Deserialize(Of activity)(JsonAct)
 
         mySqlCmd.Connection = sqlCon
-        mySqlCmd.CommandText = "insert into activity(type,name,description,config,createat,repeat,evaluation) values(:type,:name,:description,:config,:createat,0,0)"
+        mySqlCmd.CommandText = "update activity set type=:type, name=:name, description=:description where id=:key"
         mySqlCmd.Parameters.AddWithValue(":type", anAct.type)
         mySqlCmd.Parameters.AddWithValue(":name", anAct.name)
         mySqlCmd.Parameters.AddWithValue(":description", anAct.description)
-        mySqlCmd.Parameters.AddWithValue(":config", My.Resources.initConfig)
-        mySqlCmd.Parameters.AddWithValue(":createat", Now.ToUniversalTime)
+        mySqlCmd.Parameters.AddWithValue(":key", anAct.key)
         mySqlCmd.ExecuteNonQuery()
 
-        mySqlCmd.CommandText = "SELECT last_insert_rowid()"
-        Return mySqlCmd.ExecuteScalar
+        Return anAct.key
 
     End Function
 
