@@ -607,7 +607,7 @@ Public Class mainFrm
             If iface.OperationalStatus = Net.NetworkInformation.OperationalStatus.Up And iface.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.Wireless80211 Then
                 Dim ips As Net.NetworkInformation.IPInterfaceProperties = iface.GetIPProperties
                 If ips.UnicastAddresses.Count > 0 Then
-                    result = ips.UnicastAddresses(1).Address.ToString
+                    result = ips.UnicastAddresses(Math.Min(1, ips.UnicastAddresses.Count - 1)).Address.ToString
                 End If
             End If
         Next
@@ -729,7 +729,7 @@ Public Class mainFrm
         Dim myReader, myReader2 As SQLiteDataReader
         Dim objJSS As JavaScriptSerializer = New JavaScriptSerializer()
 
-        mySqlCmd.Connection = sqlCon
+        mySqlCmd.Connection = openCon()
         mySqlCmd.CommandText = "select min(id) as min_id,max(id) as max_id,count(id) as candidate_count from candidate where activity_id=" & actKey
 
 
@@ -738,8 +738,8 @@ Public Class mainFrm
 
         If myReader.HasRows Then
             Do While myReader.Read()
-                min_id = myReader!min_id
-                max_id = myReader!max_id
+                If Not IsDBNull(myReader!min_id) Then min_id = myReader!min_id
+                If Not IsDBNull(myReader!max_id) Then max_id = myReader!max_id
                 candidate_count = myReader!candidate_count
             Loop
         End If
@@ -772,6 +772,7 @@ Public Class mainFrm
         End If
 
         myReader2.Close()
+        mySqlCmd.Connection.Close()
 
         Me.json_candidate_list = objJSS.Serialize(arr_candidates)
 

@@ -92,6 +92,13 @@ Public Class JobTests
         Dim names = json.Deserialize(Of simplePeople())(frm.getCandidateList()).Select(Function(p) p.name).OrderBy(Function(n) n)
         Assert.Equal({"李四", "张三"}.OrderBy(Function(n) n), names)
         Assert.False(frm.getPartcandidates())
+
+        frm.selectAct(NewActivity(frm, "丙"))
+        until = Now.AddSeconds(20)
+        While frm.getCandidateList() <> "[]" AndAlso Now < until
+            Application.DoEvents()
+        End While
+        Assert.Equal("[]", frm.getCandidateList())
     End Sub
 
     <Fact>
