@@ -12,7 +12,7 @@ Public Class mainFrm
     Public IP As String
     Public Msg_read As String = ""
     Public Msg_write As String = ""
-    Public msgQW As New Queue(Of String)
+    Public msgQW As Collections.Queue = Collections.Queue.Synchronized(New Collections.Queue)
     Public Delegate Sub VoidDelegate()
     Public Delegate Sub remoteControl()
     Public thrdListener As Threading.Thread
@@ -245,6 +245,7 @@ Public Class mainFrm
             End Try
 
         Loop
+        objReader.Close()
 
 
     End Sub
@@ -508,6 +509,7 @@ Public Class mainFrm
             canlist = "[]"
             Console.WriteLine("No rows found.")
         End If
+        myReader.Close()
 
         Return canlist
 
@@ -831,7 +833,9 @@ Public Class mainFrm
 
         End If
 
-        thrdListener = New Threading.Thread(AddressOf listenController)
-        thrdListener.Start()
+        If IsNothing(thrdListener) OrElse Not thrdListener.IsAlive Then
+            thrdListener = New Threading.Thread(AddressOf listenController)
+            thrdListener.Start()
+        End If
     End Sub
 End Class
