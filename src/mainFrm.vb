@@ -802,6 +802,7 @@ Public Class mainFrm
     End Function
 
     Public Sub refreshCandidateList()
+        candidate_list_ready = False
         bwCandidates.RunWorkerAsync()
     End Sub
 

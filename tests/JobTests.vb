@@ -95,10 +95,13 @@ Public Class JobTests
 
         frm.selectAct(NewActivity(frm, "丙"))
         until = Now.AddSeconds(20)
-        While frm.getCandidateList() <> "[]" AndAlso Now < until
+        While frm.getCandidateList() = "False" AndAlso Now < until
             Application.DoEvents()
         End While
         Assert.Equal("[]", frm.getCandidateList())
+        ' As after an import or a draw: the old list is not ready while the new one loads.
+        frm.refreshCandidateList()
+        Assert.Equal("False", frm.getCandidateList())
     End Sub
 
     <Fact>
