@@ -207,7 +207,7 @@ Public Class mainFrm
                 If file.ToLower.EndsWith(".jpg") Or file.ToLower.EndsWith(".jpeg") Or file.ToLower.EndsWith(".png") Then
 
                     temp_Name = file.Substring(file.LastIndexOf("\") + 1, file.LastIndexOf(".") - file.LastIndexOf("\") - 1)
-                    insertCandiate(actid, file, global_index, temp_Name, False)
+                    insertCandidate(actid, file, global_index, temp_Name, False)
 
                     global_current_file = file.Substring(file.LastIndexOf("\") + 1)
 
@@ -234,7 +234,7 @@ Public Class mainFrm
             Try
                 line = objReader.ReadLine.Trim
                 If line <> "" Then
-                    insertCandiate(actid, "", line, line, True, temp_index)
+                    insertCandidate(actid, "", line, line, True, temp_index)
                     temp_index = temp_index + 1
                     global_current_file = line
                     bwScan.ReportProgress(1)
@@ -249,7 +249,7 @@ Public Class mainFrm
 
 
     End Sub
-    Private Sub insertCandiate(actid As Integer, photo As String, name As String, note As String, txt As Boolean, Optional icon As Integer = 0)
+    Private Sub insertCandidate(actid As Integer, photo As String, name As String, note As String, txt As Boolean, Optional icon As Integer = 0)
 
         Dim mySqlCmd As New SQLiteCommand
 
