@@ -450,7 +450,7 @@ Public Class mainFrm
 
         Dim pp As New simplePeople
         Dim objJSS As JavaScriptSerializer = New JavaScriptSerializer()
-        Dim rthis As String
+        Dim result As String
 
         mySqlCmd.Connection = sqlCon
         mySqlCmd.CommandText = "select id, name, photo from candidate where black=0 and activity_id=" & actid & " and name=:name "
@@ -464,7 +464,7 @@ Public Class mainFrm
             pp.photo = myReader!photo
 
             myReader.Close()
-            rthis = objJSS.Serialize(pp)
+            result = objJSS.Serialize(pp)
         Else
             mySqlCmd_c.Connection = sqlCon
             mySqlCmd_c.CommandText = "select id, name, photo from candidate where activity_id=" & actid & " and name=:name "
@@ -473,19 +473,19 @@ Public Class mainFrm
             myReader_c = mySqlCmd_c.ExecuteReader()
             If myReader_c.HasRows Then
                 myReader_c.Close()
-                rthis = "0"
+                result = "0"
             Else
                 myReader_c.Close()
-                rthis = "-1"
+                result = "-1"
             End If
         End If
-        Return rthis
+        Return result
     End Function
 
     Private Function getCandidates(key As String, pgNbr As Integer, pgSz As Integer) As String
         Dim mySqlCmd As New SQLiteCommand
         Dim myReader As SQLiteDataReader
-        Dim Objjss As JavaScriptSerializer = New JavaScriptSerializer()
+        Dim objJSS As JavaScriptSerializer = New JavaScriptSerializer()
         Dim canlist As String = "["
 
         mySqlCmd.Connection = sqlCon
@@ -494,14 +494,14 @@ Public Class mainFrm
 
         myReader = mySqlCmd.ExecuteReader()
         If myReader.HasRows Then
-            Dim candidates As New candidate
+            Dim aCandidate As New candidate
             Do While myReader.Read()
-                candidates.id = myReader!id
-                candidates.name = myReader!name
-                candidates.photo = myReader!photo
-                candidates.note = myReader!note
+                aCandidate.id = myReader!id
+                aCandidate.name = myReader!name
+                aCandidate.photo = myReader!photo
+                aCandidate.note = myReader!note
 
-                canlist &= Objjss.Serialize(candidates) & ","
+                canlist &= objJSS.Serialize(aCandidate) & ","
 
             Loop
             canlist = canlist.Substring(0, canlist.Length - 1) & "]"
