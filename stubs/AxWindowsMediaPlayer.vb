@@ -1,6 +1,6 @@
 ' Stand-in for Windows Media Player's ActiveX control (AxWMPLib.AxWindowsMediaPlayer), which needs COM
-' and cannot be had here. It plays nothing: it keeps what it was told (the file, loop or not, playing or
-' stopped) and writes one console line when it plays or stops. Only the members that mainFrm uses.
+' and cannot be had here. It plays nothing: it keeps the file and whether to loop, and writes one
+' console line when it plays or stops. Only the members that mainFrm uses.
 Namespace Global.AxWMPLib
     Public Class AxWindowsMediaPlayer
         Inherits System.Windows.Forms.Control
@@ -10,7 +10,6 @@ Namespace Global.AxWMPLib
         Public Property URL As String
         Public ReadOnly Property settings As New PlayerSettings
         Public ReadOnly Property Ctlcontrols As New PlayerControls(Me)
-        Public Property Playing As Boolean
 
         Public Sub BeginInit() Implements System.ComponentModel.ISupportInitialize.BeginInit
         End Sub
@@ -34,12 +33,10 @@ Namespace Global.AxWMPLib
             End Sub
 
             Public Sub play()
-                player.Playing = True
                 Console.WriteLine("music: play " & player.URL & If(player.settings.LoopMode, " (loop)", ""))
             End Sub
 
             Public Sub [stop]()
-                player.Playing = False
                 Console.WriteLine("music: stop")
             End Sub
         End Class

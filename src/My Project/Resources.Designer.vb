@@ -23,8 +23,6 @@ Namespace My.Resources
 
         Private resourceMan As Global.System.Resources.ResourceManager
 
-        Private resourceCulture As Global.System.Globalization.CultureInfo
-
         '''<summary>
         ''' Returns the cached ResourceManager instance used by this class.
         '''</summary>
@@ -32,25 +30,10 @@ Namespace My.Resources
         Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("HiSelect.Resources", GetType(Resources).Assembly)
-                    resourceMan = temp
+                    resourceMan = New Global.System.Resources.ResourceManager("HiSelect.Resources", GetType(Resources).Assembly)
                 End If
                 Return resourceMan
             End Get
-        End Property
-
-        '''<summary>
-        ''' Overrides the current thread's CurrentUICulture property for all
-        ''' resource lookups using this strongly typed resource class.
-        '''</summary>
-        <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Friend Property Culture() As Global.System.Globalization.CultureInfo
-            Get
-                Return resourceCulture
-            End Get
-            Set
-                resourceCulture = value
-            End Set
         End Property
 
         '''<summary>
@@ -58,7 +41,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property entry() As String
             Get
-                Return ResourceManager.GetString("entry", resourceCulture)
+                Return ResourceManager.GetString("entry")
             End Get
         End Property
 
@@ -67,7 +50,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property setting() As String
             Get
-                Return ResourceManager.GetString("setting", resourceCulture)
+                Return ResourceManager.GetString("setting")
             End Get
         End Property
 
@@ -76,7 +59,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property actlist() As String
             Get
-                Return ResourceManager.GetString("actlist", resourceCulture)
+                Return ResourceManager.GetString("actlist")
             End Get
         End Property
 
@@ -85,7 +68,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property actwelcome() As String
             Get
-                Return ResourceManager.GetString("actwelcome", resourceCulture)
+                Return ResourceManager.GetString("actwelcome")
             End Get
         End Property
 
@@ -94,7 +77,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property initConfig() As String
             Get
-                Return ResourceManager.GetString("initConfig", resourceCulture)
+                Return ResourceManager.GetString("initConfig")
             End Get
         End Property
     End Module
