@@ -21,10 +21,14 @@ Public Class JobTests
         Return frm
     End Function
 
-    Private Function Sql(text As String) As Object
+    Private Function Sql(text As String, ParamArray values() As Object) As Object
         Using con As New SQLiteConnection("Data Source=hiselect.db;Version=3;Password=YOUR_DB_PASSWORD")
             con.Open()
-            Return New SQLiteCommand(text, con).ExecuteScalar
+            Dim cmd As New SQLiteCommand(text, con)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Return cmd.ExecuteScalar
         End Using
     End Function
 
@@ -34,8 +38,17 @@ Public Class JobTests
 
     ' As the imports do: one row a candidate.
     Private Sub AddCandidate(actid As Integer, name As String, Optional note As String = "")
-        Sql("insert into candidate(activity_id,name,photo,note,black) values(" & actid & ",'" & name & "','template\img\user0.png','" & note & "',0)")
+        Sql("insert into candidate(activity_id,name,photo,note,black) values(@p0,@p1,'template\img\user0.png',@p2,0)", actid, name, note)
     End Sub
+
+    ' The list that the worker started by selectAct or refreshCandidateList loads.
+    Private Function LoadedCandidateList(frm As mainFrm) As String
+        Dim until As Date = Now.AddSeconds(20)
+        While frm.getCandidateList() = "False" AndAlso Now < until
+            Application.DoEvents()
+        End While
+        Return frm.getCandidateList()
+    End Function
 
     Private Function Activities(frm As mainFrm) As activity()
         Return json.Deserialize(Of activity())(frm.getActivities(True))
@@ -85,20 +98,12 @@ Public Class JobTests
 
         frm.selectAct(key)
         Assert.Equal("乙", json.Deserialize(Of activity)(frm.getCurrentactivity()).name)
-        Dim until As Date = Now.AddSeconds(20)
-        While frm.getCandidateList() = "False" AndAlso Now < until
-            Application.DoEvents()
-        End While
-        Dim names = json.Deserialize(Of simplePeople())(frm.getCandidateList()).Select(Function(p) p.name).OrderBy(Function(n) n)
+        Dim names = json.Deserialize(Of simplePeople())(LoadedCandidateList(frm)).Select(Function(p) p.name).OrderBy(Function(n) n)
         Assert.Equal({"李四", "张三"}.OrderBy(Function(n) n), names)
         Assert.False(frm.getPartcandidates())
 
         frm.selectAct(NewActivity(frm, "丙"))
-        until = Now.AddSeconds(20)
-        While frm.getCandidateList() = "False" AndAlso Now < until
-            Application.DoEvents()
-        End While
-        Assert.Equal("[]", frm.getCandidateList())
+        Assert.Equal("[]", LoadedCandidateList(frm))
         ' As after an import or a draw: the old list is not ready while the new one loads.
         frm.refreshCandidateList()
         Assert.Equal("False", frm.getCandidateList())
